@@ -156,15 +156,19 @@ Public Class clsEncrypt
  Private Sub SendToErrorLogFile(ByVal msg As String)
   Dim fs As FileStream
   Dim LFileName As String = GetCurrentErrorLogFile()
-  If My.Computer.FileSystem.FileExists(LFileName) Then
-   fs = New FileStream(LFileName, FileMode.Append, FileAccess.Write)
-  Else
-   fs = New FileStream(LFileName, FileMode.Create, FileAccess.Write)
-  End If
-  Dim s As New StreamWriter(fs)
-  s.WriteLine(msg)
-  s.Close()
-  fs.Close()
+  Try
+   If My.Computer.FileSystem.FileExists(LFileName) Then
+    fs = New FileStream(LFileName, FileMode.Append, FileAccess.Write)
+   Else
+    fs = New FileStream(LFileName, FileMode.Create, FileAccess.Write)
+   End If
+   Dim s As New StreamWriter(fs)
+   s.WriteLine(msg)
+   s.Close()
+   fs.Close()
+  Catch ex As Exception
+   'A log that can't be written must not stop the caller's cleanup and report
+  End Try
  End Sub
  Private Function GetCurrentErrorLogFile() As String
   Dim Dt As Date = Now
