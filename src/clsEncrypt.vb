@@ -22,8 +22,7 @@ Public Class clsEncrypt
  Public Function EncryptTextToText(ByVal text As String) As String 'OK
   Try
    Dim bytes() As Byte = u8.GetBytes(PackedStr(text))
-   Dim bytes2() As Byte = Transform(bytes, TripleDESalg.CreateEncryptor)
-   Return Convert.ToBase64String(bytes2)
+   Return Convert.ToBase64String(Transform(bytes, TripleDESalg.CreateEncryptor))
   Catch ex As Exception
    SendToErrorLogFile("Error in Encrypting String To String: Time = " & Now.Hour & ":" & Now.Minute & ":" & Now.Second & "--- Error Message=" & ex.Message)
    RaiseEvent ErrorOccurred(ex.Message)
